@@ -64,7 +64,7 @@ Public Class Form1
         Key = Registry.LocalMachine
         SubKey = Key.OpenSubKey("SOFTWARE\T3AutoBackInfo")
         If Not IsNothing(SubKey) Then
-            txtPwd.Text = SubKey.GetValue("pwd", Nothing)
+            txtPwd.Text = SubKey.GetValue("Pwd", Nothing)
         End If
 
     End Sub

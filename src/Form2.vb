@@ -286,8 +286,15 @@ Public Class Form2
         End
     End Sub
 
+    Dim bEndEdit As Boolean
+
     Private Sub DataGridView1_CellValueChanged(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView1.CellValueChanged
+        ' Mono's EndEdit sets the value while the cell is still in edit mode, which raises this
+        ' event again: the nested call is skipped.
+        If bEndEdit Then Exit Sub
+        bEndEdit = True
         DataGridView1.EndEdit()
+        bEndEdit = False
     End Sub
 
     '保存设备参数
@@ -668,8 +675,8 @@ Public Class Form2
                 Dim ZTFileName As String = txtPath.Text & "\ZT" & strAccountID & "\" & Format(Now, "yyyyMMdd")
                 ZTFileName = ZTFileName.Replace("\\", "\")
                 My.Computer.FileSystem.CreateDirectory(ZTFileName)
-                My.Computer.FileSystem.MoveFile(sSavePath & "\uf2kact.lst", ZTFileName & "\UF2KAct.Lst", True)
-                My.Computer.FileSystem.MoveFile(sSavePath & "\ufdata.ba_", ZTFileName & "\UFDATA.BA_", True)
+                My.Computer.FileSystem.MoveFile(sSavePath & "\UF2KAct.Lst", ZTFileName & "\UF2KAct.Lst", True)
+                My.Computer.FileSystem.MoveFile(sSavePath & "\UFDATA.BA_", ZTFileName & "\UFDATA.BA_", True)
             End If
         Next
         '备份完成，删除gzip.exe

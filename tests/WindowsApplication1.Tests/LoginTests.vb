@@ -1,0 +1,108 @@
+Imports Microsoft.Win32
+Imports WindowsApplication1
+
+<Collection("program")>
+Public Class LoginTests
+    Public Sub New(ByVal p As Program)
+        Reset()
+    End Sub
+
+    <Fact>
+    Public Sub LoginWindowIsFilledAsTheProgramStarts()
+        Act(Sub() Forms.Form1.Show())
+        Act(Sub()
+                Dim f As Form1 = Forms.Form1
+                Assert.Equal(New Object() {"Windows 身份验证", "SQL Server 身份验证"}, f.cboMode.Items.Cast(Of Object)().ToArray())
+                Assert.Equal("SQL Server 身份验证", f.cboMode.Text)
+                Assert.False(f.cboMode.Enabled)
+                Assert.Equal("(local)", f.txtSerName.Text)
+                Assert.Equal("", f.txtPwd.Text)
+                Assert.False(f.Timer1.Enabled)
+                Assert.Equal(1.0, f.Opacity)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LoginOpensTheMainWindowAndSavesTheLoginInfo()
+        LoginToMain()
+        Assert.False(OnUi(Function() Forms.Form1.Visible))
+        Assert.Equal("(local)", Saved().GetValue("ServerName"))
+        Assert.Equal(Program.Pwd, Saved().GetValue("Pwd"))
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordShowsTheServersError()
+        Login("wrong")
+        Assert.StartsWith("错误|Login failed for user 'sa'.", Answer())
+        Assert.True(OnUi(Function() Forms.Form1.Visible))
+        Assert.Null(OnUi(Function() Open(Of Form2)()))
+    End Sub
+
+    'Job 3: the mode combo is disabled, so Windows authentication is chosen in code. Under Mono the
+    'integrated login needs Kerberos, so it ends in the client's error.
+    <Fact>
+    Public Sub WindowsAuthenticationLogsInWithIntegratedSecurity()
+        Act(Sub() Forms.Form1.Show())
+        Post(Sub() Forms.Form1.cboMode.SelectedIndex = 0)
+        Assert.Equal("提示|Windows 身份验证只支持在服务器本机操作！", Answer())
+        Act(Sub()
+                Assert.Equal(Environment.MachineName & "\" & Environment.UserName, Forms.Form1.txtSerName.Text)
+                Assert.False(Forms.Form1.txtPwd.Enabled)
+            End Sub)
+        Post(Sub() Forms.Form1.btLogin.PerformClick())
+        Assert.StartsWith("错误|Cannot authenticate using Kerberos", Answer())
+        Assert.Null(OnUi(Function() Open(Of Form2)()))
+    End Sub
+
+    <Fact>
+    Public Sub LoginWithoutSaveRemovesTheSavedInfo()
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo").SetValue("Pwd", "old")
+        Act(Sub()
+                Forms.Form1.Show()
+                Forms.Form1.CheckBox1.Checked = False
+                Forms.Form1.txtPwd.Text = Program.Pwd
+            End Sub)
+        Post(Sub() Forms.Form1.btLogin.PerformClick())
+        WaitFor(Function() Open(Of Form2)() IsNot Nothing)
+        Assert.Null(Saved())
+    End Sub
+
+    'Job 12: with saved login info Form1 starts hidden and logs in by itself WaitMinutes after boot.
+    <Fact>
+    Public Sub UnattendedStartLogsInAndArmsTheSchedule()
+        LoginToMain()
+        SavePlan("\tmp\t3-unattended", DateTime.Today.AddHours(3), "001")
+        Reset()
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")
+        key.SetValue("ServerName", "(local)")
+        key.SetValue("Pwd", Program.Pwd)
+        key.SetValue("WaitMinutes", 1)
+        Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).DeleteValue("T3AutoBackup", False)
+        Act(Sub() Forms.Form1.Show())
+        Assert.Equal(0.0, OnUi(Function() Forms.Form1.Opacity))
+        WaitFor(Function() Open(Of Form2)() IsNot Nothing AndAlso Open(Of Form2)().Timer2.Enabled, 90)
+        Act(Sub()
+                Assert.True(Module1.bMinRun)
+                Assert.Equal(0.0, Forms.Form2.Opacity)
+                Assert.False(Forms.Form2.ShowInTaskbar)
+                Assert.True(Forms.Form2.NotifyIcon1.Visible)
+                Assert.False(Forms.Form1.Visible)
+            End Sub)
+        Assert.NotNull(Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run").GetValue("T3AutoBackup"))
+    End Sub
+
+    <Fact>
+    Public Sub UnattendedStartWithAWrongPasswordShowsTheLoginWindow()
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")
+        key.SetValue("Pwd", "changed")
+        key.SetValue("WaitMinutes", 1)
+        Act(Sub() Forms.Form1.Show())
+        Assert.StartsWith("错误|Login failed for user 'sa'.", Answer())
+        Act(Sub()
+                Assert.Equal(1.0, Forms.Form1.Opacity)
+                Assert.True(Forms.Form1.ShowInTaskbar)
+                Assert.False(Forms.Form1.Timer1.Enabled)
+            End Sub)
+        Assert.Null(OnUi(Function() Open(Of Form2)()))
+    End Sub
+End Class
