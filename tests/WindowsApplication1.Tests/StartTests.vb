@@ -1,0 +1,60 @@
+Imports System.IO
+
+'What ends the program (End) runs the built program in a process of its own, as the start
+'command does; its windows are found and clicked with xdotool.
+<Collection("program")>
+Public Class StartTests
+    Public Sub New(ByVal p As Program)
+        Reset()
+    End Sub
+
+    Shared Function Start(ByVal registry As String) As Process
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(Program.Root, "src", "bin", "Debug", "net48", "WindowsApplication1.exe") & """")
+        psi.UseShellExecute = False
+        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
+        Return Process.Start(psi)
+    End Function
+
+    'The X window whose name matches pattern, once it is there (xdotool reads names as Latin-1).
+    Shared Function Window(ByVal pattern As String) As String
+        Dim limit As DateTime = Now.AddSeconds(30)
+        Do
+            Dim psi As New ProcessStartInfo("xdotool", "search --name """ & pattern & """")
+            psi.UseShellExecute = False
+            psi.RedirectStandardOutput = True
+            Using x As Process = Process.Start(psi)
+                Dim id As String = x.StandardOutput.ReadLine()
+                x.WaitForExit()
+                If id IsNot Nothing Then Return id
+            End Using
+            If Now > limit Then Throw New TimeoutException("no window " & pattern)
+            Threading.Thread.Sleep(200)
+        Loop
+    End Function
+
+    Shared Sub Click(ByVal window As String)
+        Dim psi As New ProcessStartInfo("xdotool", "mousemove --window " & window & " 5 5 click 1")
+        psi.UseShellExecute = False
+        Process.Start(psi).WaitForExit()
+    End Sub
+
+    'Job 1: without the suite's install key the program says so and ends.
+    <Fact>
+    Public Sub WithoutTheSuiteInstalledTheProgramEnds()
+        Dim registry As String = Path.Combine(Program.Scratch, "empty-registry")
+        Directory.CreateDirectory(registry)
+        Using p As Process = Start(registry)
+            Click(Window("^OK$"))
+            Assert.True(p.WaitForExit(20000))
+        End Using
+    End Sub
+
+    'Job 11: 退出 on the login window ends the program.
+    <Fact>
+    Public Sub ExitOnTheLoginWindowEndsTheProgram()
+        Using p As Process = Start(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"))
+            Click(Window("\(&E\)$"))
+            Assert.True(p.WaitForExit(20000))
+        End Using
+    End Sub
+End Class
