@@ -98,10 +98,10 @@ Public Class LoginTests
         key.SetValue("WaitMinutes", 1)
         Act(Sub() Forms.Form1.Show())
         Assert.StartsWith("错误|Login failed for user 'sa'.", Answer())
+        WaitFor(Function() Not Forms.Form1.Timer1.Enabled)
         Act(Sub()
                 Assert.Equal(1.0, Forms.Form1.Opacity)
                 Assert.True(Forms.Form1.ShowInTaskbar)
-                Assert.False(Forms.Form1.Timer1.Enabled)
             End Sub)
         Assert.Null(OnUi(Function() Open(Of Form2)()))
     End Sub

@@ -114,20 +114,26 @@ Public Class MainWindowTests
     End Sub
 
     'Job 10: closing the main window is cancelled and Form3 asks what closing means.
+    Shared Sub CloseTheMainWindow(ByVal answer As Action(Of Form3))
+        Dim returned As Boolean = False
+        Post(Sub()
+                 Forms.Form2.Close()
+                 returned = True
+             End Sub)
+        WaitFor(Function() Open(Of Form3)() IsNot Nothing AndAlso Open(Of Form3)().Visible)
+        Act(Sub() answer(Open(Of Form3)()))
+        WaitFor(Function() returned)
+    End Sub
+
     <Fact>
     Public Sub ClosingTheMainWindowAsksInForm3()
-        Post(Sub() Forms.Form2.Close())
-        WaitFor(Function() Open(Of Form3)() IsNot Nothing AndAlso Open(Of Form3)().Visible)
-        Act(Sub() Open(Of Form3)().Close())
-        WaitFor(Function() Open(Of Form3)() Is Nothing)
+        CloseTheMainWindow(Sub(f) f.Close())
         Assert.Equal(1.0, OnUi(Function() Forms.Form2.Opacity))
 
-        Post(Sub() Forms.Form2.Close())
-        WaitFor(Function() Open(Of Form3)() IsNot Nothing AndAlso Open(Of Form3)().Visible)
-        Act(Sub() Open(Of Form3)().btnHide.PerformClick())
-        WaitFor(Function() Open(Of Form3)() Is Nothing)
+        CloseTheMainWindow(Sub(f) f.btnHide.PerformClick())
         Act(Sub()
                 Assert.False(Forms.Form2.IsDisposed)
+                Assert.Null(Open(Of Form3)())
                 Assert.Equal(0.0, Forms.Form2.Opacity)
                 Assert.False(Forms.Form2.ShowInTaskbar)
                 Assert.True(Forms.Form2.NotifyIcon1.Visible)

@@ -148,6 +148,8 @@ Friend Module Ui
         Post(Sub() Forms.Form2.btnBackUp.PerformClick())
         Assert.Equal("询问|确定开始设置备份计划吗？", Answer(DialogResult.Yes))
         Assert.Equal("提示|设置完毕！", Answer())
+        'The click goes on after its last box: the tray icon is the last thing it sets.
+        WaitFor(Function() Forms.Form2.NotifyIcon1.Visible)
     End Sub
 
     Function Saved() As RegistryKey

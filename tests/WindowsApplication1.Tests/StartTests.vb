@@ -32,11 +32,16 @@ Public Class StartTests
         Loop
     End Function
 
-    Shared Sub Click(ByVal window As String)
+    'Clicks the window until the program has ended (a click before the window is up is lost).
+    Shared Function ClickUntilEnd(ByVal p As Process, ByVal window As String) As Boolean
         Dim psi As New ProcessStartInfo("xdotool", "mousemove --window " & window & " 5 5 click 1")
         psi.UseShellExecute = False
-        Process.Start(psi).WaitForExit()
-    End Sub
+        For i As Integer = 1 To 20
+            Process.Start(psi).WaitForExit()
+            If p.WaitForExit(1000) Then Return True
+        Next
+        Return False
+    End Function
 
     'Job 1: without the suite's install key the program says so and ends.
     <Fact>
@@ -44,8 +49,7 @@ Public Class StartTests
         Dim registry As String = Path.Combine(Program.Scratch, "empty-registry")
         Directory.CreateDirectory(registry)
         Using p As Process = Start(registry)
-            Click(Window("^OK$"))
-            Assert.True(p.WaitForExit(20000))
+            Assert.True(ClickUntilEnd(p, Window("^OK$")))
         End Using
     End Sub
 
@@ -53,8 +57,7 @@ Public Class StartTests
     <Fact>
     Public Sub ExitOnTheLoginWindowEndsTheProgram()
         Using p As Process = Start(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"))
-            Click(Window("\(&E\)$"))
-            Assert.True(p.WaitForExit(20000))
+            Assert.True(ClickUntilEnd(p, Window("\(&E\)$")))
         End Using
     End Sub
 End Class
