@@ -32,8 +32,9 @@ Public Class LoginTests
 
     <Fact>
     Public Sub WrongPasswordShowsTheServersError()
-        Login("wrong")
+        Dim ended As Func(Of Boolean) = Login("wrong")
         Assert.StartsWith("错误|Login failed for user 'sa'.", Answer())
+        WaitFor(ended)
         Assert.True(OnUi(Function() Forms.Form1.Visible))
         Assert.Null(OnUi(Function() Open(Of Form2)()))
     End Sub
@@ -43,14 +44,16 @@ Public Class LoginTests
     <Fact>
     Public Sub WindowsAuthenticationLogsInWithIntegratedSecurity()
         Act(Sub() Forms.Form1.Show())
-        Post(Sub() Forms.Form1.cboMode.SelectedIndex = 0)
+        Dim ended As Func(Of Boolean) = Post(Sub() Forms.Form1.cboMode.SelectedIndex = 0)
         Assert.Equal("提示|Windows 身份验证只支持在服务器本机操作！", Answer())
+        WaitFor(ended)
         Act(Sub()
                 Assert.Equal(Environment.MachineName & "\" & Environment.UserName, Forms.Form1.txtSerName.Text)
                 Assert.False(Forms.Form1.txtPwd.Enabled)
             End Sub)
-        Post(Sub() Forms.Form1.btLogin.PerformClick())
+        ended = Post(Sub() Forms.Form1.btLogin.PerformClick())
         Assert.StartsWith("错误|Cannot authenticate using Kerberos", Answer())
+        WaitFor(ended)
         Assert.Null(OnUi(Function() Open(Of Form2)()))
     End Sub
 

@@ -32,7 +32,7 @@ Public Class MainWindowTests
     <Fact>
     Public Sub F2ChoosesTheBackupFolder()
         Act(Sub() Forms.Form2.btnBackUp.Enabled = False)
-        Post(Sub() Press(Forms.Form2, Keys.F2))
+        Dim ended As Func(Of Boolean) = Post(Sub() Press(Forms.Form2, Keys.F2))
         WaitFor(Function() Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "DialogForm"))
         Act(Sub()
                 Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
@@ -42,7 +42,8 @@ Public Class MainWindowTests
                 tree.SelectedNode = tree.Nodes(0).Nodes(0)
                 CType(GetType(FolderBrowserDialog).GetField("okButton", flags).GetValue(dlg), Button).PerformClick()
             End Sub)
-        WaitFor(Function() Forms.Form2.txtPath.Text = Environment.GetFolderPath(Environment.SpecialFolder.Personal))
+        WaitFor(ended)
+        Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.Personal), OnUi(Function() Forms.Form2.txtPath.Text))
         Assert.True(OnUi(Function() Forms.Form2.btnBackUp.Enabled))
     End Sub
 
@@ -93,12 +94,14 @@ Public Class MainWindowTests
                     row.Cells(0).Value = False
                 Next
             End Sub)
-        Post(Sub() Forms.Form2.btnBackUp.PerformClick())
+        Dim ended As Func(Of Boolean) = Post(Sub() Forms.Form2.btnBackUp.PerformClick())
         Assert.Equal("提示|请至少选择1个要备份的账套！", Answer())
+        WaitFor(ended)
         Act(Sub() Forms.Form2.DataGridView1.Rows(0).Cells(0).Value = True)
-        Post(Sub() Forms.Form2.btnBackUp.PerformClick())
+        ended = Post(Sub() Forms.Form2.btnBackUp.PerformClick())
         Assert.Equal("询问|确定开始设置备份计划吗？", Answer(DialogResult.No))
         Assert.Equal("提示|操作被取消！", Answer())
+        WaitFor(ended)
         Assert.False(OnUi(Function() Forms.Form2.Timer2.Enabled))
         Assert.Null(Saved().GetValue("WaitMinutes"))
     End Sub
@@ -115,14 +118,10 @@ Public Class MainWindowTests
 
     'Job 10: closing the main window is cancelled and Form3 asks what closing means.
     Shared Sub CloseTheMainWindow(ByVal answer As Action(Of Form3))
-        Dim returned As Boolean = False
-        Post(Sub()
-                 Forms.Form2.Close()
-                 returned = True
-             End Sub)
+        Dim ended As Func(Of Boolean) = Post(Sub() Forms.Form2.Close())
         WaitFor(Function() Open(Of Form3)() IsNot Nothing AndAlso Open(Of Form3)().Visible)
         Act(Sub() answer(Open(Of Form3)()))
-        WaitFor(Function() returned)
+        WaitFor(ended)
     End Sub
 
     <Fact>

@@ -73,10 +73,16 @@ Friend Module Ui
         Host.Invoke(a)
     End Sub
 
-    'For what opens a modal dialog: the test goes on while it is open.
-    Sub Post(ByVal a As Action)
-        Host.BeginInvoke(a)
-    End Sub
+    'For what opens a modal dialog: the test goes on while it is open. The click goes on after
+    'its boxes are answered; what it returns tells when it has ended.
+    Function Post(ByVal a As Action) As Func(Of Boolean)
+        Dim ended As Boolean = False
+        Host.BeginInvoke(Sub()
+                             a()
+                             ended = True
+                         End Sub)
+        Return Function() ended
+    End Function
 
     Sub WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal seconds As Integer = 30)
         Dim limit As DateTime = Now.AddSeconds(seconds)
@@ -121,13 +127,13 @@ Friend Module Ui
     End Sub
 
     'Job 2 as the user does it: the login window, the password, 登陆 (login info saved).
-    Sub Login(ByVal pwd As String)
+    Function Login(ByVal pwd As String) As Func(Of Boolean)
         Act(Sub()
                 Forms.Form1.Show()
                 Forms.Form1.txtPwd.Text = pwd
             End Sub)
-        Post(Sub() Forms.Form1.btLogin.PerformClick())
-    End Sub
+        Return Post(Sub() Forms.Form1.btLogin.PerformClick())
+    End Function
 
     Sub LoginToMain()
         Login(Program.Pwd)
@@ -145,11 +151,10 @@ Friend Module Ui
                     row.Cells(0).Value = accounts.Contains(CStr(row.Cells(1).Value))
                 Next
             End Sub)
-        Post(Sub() Forms.Form2.btnBackUp.PerformClick())
+        Dim ended As Func(Of Boolean) = Post(Sub() Forms.Form2.btnBackUp.PerformClick())
         Assert.Equal("询问|确定开始设置备份计划吗？", Answer(DialogResult.Yes))
         Assert.Equal("提示|设置完毕！", Answer())
-        'The click goes on after its last box: the tray icon is the last thing it sets.
-        WaitFor(Function() Forms.Form2.NotifyIcon1.Visible)
+        WaitFor(ended)
     End Sub
 
     Function Saved() As RegistryKey
