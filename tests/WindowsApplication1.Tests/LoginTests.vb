@@ -60,8 +60,10 @@ Public Class LoginTests
     <Fact>
     Public Sub LoginWithoutSaveRemovesTheSavedInfo()
         Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo").SetValue("Pwd", "old")
+        'The login window as a failed unattended start leaves it: Timer1 stopped.
         Act(Sub()
                 Forms.Form1.Show()
+                Forms.Form1.Timer1.Enabled = False
                 Forms.Form1.CheckBox1.Checked = False
                 Forms.Form1.txtPwd.Text = Program.Pwd
             End Sub)
