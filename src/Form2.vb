@@ -271,7 +271,7 @@ Public Class Form2
             For I As Int16 = 0 To CType(DataGridView1.Rows.Count - 1, Short)
                 ' Ctrl+A flips each row's check, so rows that were already checked become
                 ' unchecked.
-                DataGridView1.Rows(I).Cells(0).Value = Not (DataGridView1.Rows(I).Cells(0).Value)
+                DataGridView1.Rows(I).Cells(0).Value = Not CBool(DataGridView1.Rows(I).Cells(0).Value)
             Next
         End If
     End Sub
@@ -283,6 +283,7 @@ Public Class Form2
                 runThread.Abort()
             End If
         End If
+        NotifyIcon1.Visible = False
         End
     End Sub
 
@@ -423,6 +424,7 @@ Public Class Form2
     End Sub
 
     Private Sub tsmExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmExit.Click
+        NotifyIcon1.Visible = False
         End
     End Sub
 

@@ -9,6 +9,7 @@ Public Class Form3
     End Sub
 
     Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
+        Form2.NotifyIcon1.Visible = False
         End
     End Sub
 End Class

@@ -75,13 +75,7 @@ Public Class LoginTests
     'Job 12: with saved login info Form1 starts hidden and logs in by itself WaitMinutes after boot.
     <Fact>
     Public Sub UnattendedStartLogsInAndArmsTheSchedule()
-        LoginToMain()
-        SavePlan("\tmp\t3-unattended", DateTime.Today.AddHours(3), "001")
-        Reset()
-        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")
-        key.SetValue("ServerName", "(local)")
-        key.SetValue("Pwd", Program.Pwd)
-        key.SetValue("WaitMinutes", 1)
+        SaveForUnattendedStart()
         Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).DeleteValue("T3AutoBackup", False)
         Act(Sub() Forms.Form1.Show())
         Assert.Equal(0.0, OnUi(Function() Forms.Form1.Opacity))

@@ -47,14 +47,16 @@ Public Class MainWindowTests
         Assert.True(OnUi(Function() Forms.Form2.btnBackUp.Enabled))
     End Sub
 
+    'Job 6: with no plan saved no row is ticked; Ctrl+A ticks every row and a second Ctrl+A clears them.
     <Fact>
     Public Sub CtrlAFlipsEveryTick()
-        Act(Sub()
-                Forms.Form2.DataGridView1.Rows(0).Cells(0).Value = True
-                Forms.Form2.DataGridView1.Rows(1).Cells(0).Value = False
-                Press(Forms.Form2.DataGridView1, Keys.Control Or Keys.A)
-            End Sub)
-        Assert.Equal(New Object() {False, True}, Ticks())
+        BackupTests.Sql("UFSystem", "if exists(select * from sysobjects where name='UA_BankupInfo') drop table UA_BankupInfo").Close()
+        Reset()
+        LoginToMain()
+        Act(Sub() Press(Forms.Form2.DataGridView1, Keys.Control Or Keys.A))
+        Assert.Equal(New Object() {True, True}, Ticks())
+        Act(Sub() Press(Forms.Form2.DataGridView1, Keys.Control Or Keys.A))
+        Assert.Equal(New Object() {False, False}, Ticks())
     End Sub
 
     <Fact>

@@ -157,6 +157,17 @@ Friend Module Ui
         WaitFor(ended)
     End Sub
 
+    'Saved login info and a saved plan, as the unattended start finds them (login 1 minute after boot).
+    Sub SaveForUnattendedStart()
+        LoginToMain()
+        SavePlan("\tmp\t3-unattended", DateTime.Today.AddHours(3), "001")
+        Reset()
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")
+        key.SetValue("ServerName", "(local)")
+        key.SetValue("Pwd", Program.Pwd)
+        key.SetValue("WaitMinutes", 1)
+    End Sub
+
     Function Saved() As RegistryKey
         Return Registry.LocalMachine.OpenSubKey("SOFTWARE\T3AutoBackInfo")
     End Function

@@ -33,8 +33,8 @@ Public Class StartTests
     End Function
 
     'Clicks the window until the program has ended (a click before the window is up is lost).
-    Shared Function ClickUntilEnd(ByVal p As Process, ByVal window As String) As Boolean
-        Dim psi As New ProcessStartInfo("xdotool", "mousemove --window " & window & " 5 5 click 1")
+    Shared Function ClickUntilEnd(ByVal p As Process, ByVal window As String, Optional ByVal clicks As String = " 5 5 click 1") As Boolean
+        Dim psi As New ProcessStartInfo("xdotool", "mousemove --window " & window & clicks)
         psi.UseShellExecute = False
         For i As Integer = 1 To 20
             Process.Start(psi).WaitForExit()
@@ -58,6 +58,26 @@ Public Class StartTests
     Public Sub ExitOnTheLoginWindowEndsTheProgram()
         Using p As Process = Start(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"))
             Assert.True(ClickUntilEnd(p, Window("\(&E\)$")))
+        End Using
+    End Sub
+
+    'Jobs 9 and 11 on a display with a system tray: after the unattended start the icon is docked,
+    'and the tray menu's 退出 (right-click the icon, then the menu's second item) ends the program
+    'at once, without the icon's finalizer hanging or failing at exit.
+    <Fact>
+    Public Sub TrayExitAfterTheUnattendedStartEndsTheProgram()
+        SaveForUnattendedStart()
+        'Mono writes registry changes to disk a few seconds later; the new process reads the disk.
+        Saved().Flush()
+        Using tray As Process = Process.Start("trayer", "--edge top --align right --widthtype pixel --width 100 --height 24")
+            Dim panel As String = Window("^panel$")
+            Using p As Process = Start(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"))
+                Dim ended As Boolean = ClickUntilEnd(p, panel, " 87 12 click 3 sleep 1 mousemove_relative -- -100 38 click 1")
+                tray.Kill()
+                If Not ended Then p.Kill()
+                Assert.True(ended)
+                Assert.Equal(0, p.ExitCode)
+            End Using
         End Using
     End Sub
 End Class
