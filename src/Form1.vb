@@ -37,7 +37,7 @@ Public Class Form1
             nWaitMiutes = SubKey.GetValue("WaitMinutes", 5)
             Me.Timer1.Enabled = True
             '获取开机时间
-            startTime = DateTime.Now.AddMilliseconds(-Environment.TickCount).ToShortTimeString()
+            startTime = DateTime.Now.AddMilliseconds(-Environment.TickCount)
         End If
 
         
@@ -64,7 +64,13 @@ Public Class Form1
         Key = Registry.LocalMachine
         SubKey = Key.OpenSubKey("SOFTWARE\T3AutoBackInfo")
         If Not IsNothing(SubKey) Then
-            txtPwd.Text = SubKey.GetValue("Pwd", Nothing)
+            Me.txtSerName.Text = SubKey.GetValue("ServerName", Me.txtSerName.Text)
+            '密码按当前用户加密保存；明文的旧值或别的用户保存的值解不开，密码框留空
+            Try
+                txtPwd.Text = System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(SubKey.GetValue("Pwd", Nothing), Nothing, DataProtectionScope.CurrentUser))
+            Catch ex As Exception
+            End Try
+            SubKey.Close()
         End If
 
     End Sub
@@ -93,7 +99,8 @@ Public Class Form1
                 If Me.CheckBox1.CheckState = CheckState.Checked Then
                     SubKey = Key.CreateSubKey("SOFTWARE\T3AutoBackInfo")
                     SubKey.SetValue("ServerName", Me.txtSerName.Text)
-                    SubKey.SetValue("Pwd", Me.txtPwd.Text)
+                    SubKey.SetValue("Pwd", ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(Me.txtPwd.Text), Nothing, DataProtectionScope.CurrentUser))
+                    SubKey.Close()
                 End If
             End If
 
@@ -108,7 +115,7 @@ Public Class Form1
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        nTime = DateAndTime.Now.ToShortTimeString()
+        nTime = DateAndTime.Now
         If DateAndTime.DateDiff(DateInterval.Minute, startTime, nTime) >= nWaitMiutes Then
             Try
                 '自动登陆

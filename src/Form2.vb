@@ -73,6 +73,7 @@ Public Class Form2
             Else
                 bOldVer = True
             End If
+            cnUF.Close()
 
             ' The check column is added before the grid is bound, so it stays at index 0 and
             ' cAcc_Id lands at index 1. Other code reads Cells(0) and Cells(1) by position.
@@ -88,6 +89,7 @@ Public Class Form2
             Dim tb As New Data.DataTable
             cn.Open()
             tb.Load(cm.ExecuteReader)
+            cn.Close()
             DataGridView1.DataSource = tb
             SetGrid(DataGridView1)
 
@@ -111,8 +113,8 @@ Public Class Form2
                     NumDays.Value = CType(drUFSystem("iDelDays"), Decimal)
                     strAccIds = drUFSystem("cacc_id").ToString
                 Loop
-                ' The saved start time is re-parsed onto today's date so Timer2 can compare it by
-                ' time of day.
+                ' The saved start time is re-parsed from its time of day alone, which is what Timer2
+                ' compares.
                 dStartTime = CType(Me.dtpStartTime.Value.ToLongTimeString, DateTime)
 
                 For I As Int16 = 0 To CType(DataGridView1.Rows.Count - 1, Short)
@@ -125,6 +127,7 @@ Public Class Form2
                     End If
                 Next
             End If
+            cnUFSystem.Close()
             If txtPath.TextLength > 0 Then
                 btnBackUp.Enabled = True
             End If
@@ -163,7 +166,7 @@ Public Class Form2
         Dim cnUF As New Data.SqlClient.SqlConnection(strConnString)
         Dim cmUF As New Data.SqlClient.SqlCommand(strSqlCmd, cnUF)
         cnUF.Open()
-        drUF = cmUF.ExecuteReader()
+        drUF = cmUF.ExecuteReader(Data.CommandBehavior.CloseConnection)
     End Sub
 
     '批量查询
@@ -337,14 +340,17 @@ Public Class Form2
                 Else
                     SubKey.DeleteValue("T3AutoBackup", False)
                 End If
+                SubKey.Close()
 
                 Key = Microsoft.Win32.Registry.LocalMachine
                 ' Opening the key for writing also requires it to exist already. Writing under
                 ' LocalMachine needs rights to HKLM.
                 SubKey = Key.OpenSubKey("SOFTWARE\T3AutoBackInfo", True)
                 SubKey.SetValue("WaitMinutes", numWaitMin.Value)
+                SubKey.Close()
 
                 dStartTime = CType(Me.dtpStartTime.Value.ToLongTimeString, DateTime)
+                dNow = Now
                 Timer2.Enabled = True
                 cn.Open()
                 strSqlCmd = " If not exists(select * from sysobjects where name='UA_BankupInfo') " & _
@@ -533,18 +539,20 @@ Public Class Form2
                         ' "D:\Data\ZT001". That works only when the year folder name is 4
                         ' characters long.
                         strSqlCmd = " select LEFT(LEFT(filename,len(filename)-charindex('\',REVERSE(filename))),len(LEFT(filename,len(filename)-charindex('\',REVERSE(filename))))-5) from master..sysdatabases  where [name]=@cDBName"
-                        drUF = NewCommand(strDBName(cntYear), strSqlCmd, New Data.SqlClient.SqlParameter("@cDBName", strDBName(cntYear))).ExecuteReader()
+                        drUF = NewCommand(strDBName(cntYear), strSqlCmd, New Data.SqlClient.SqlParameter("@cDBName", strDBName(cntYear))).ExecuteReader(Data.CommandBehavior.CloseConnection)
                         Do While drUF.Read
                             sSavePath = drUF.Item(0).ToString
                         Loop
+                        drUF.Close()
                         '设置保存路径
                         sSavePath_Vol = sSavePath & "\UFDATA.BAK"
 
                         strSqlCmd = "select isysid from UFSystem..UA_Account where cAcc_Id=@cAcc_Id"
-                        drUF = NewCommand(strDBName(cntYear), strSqlCmd, New Data.SqlClient.SqlParameter("@cAcc_Id", strAccountID & "")).ExecuteReader()
+                        drUF = NewCommand(strDBName(cntYear), strSqlCmd, New Data.SqlClient.SqlParameter("@cAcc_Id", strAccountID & "")).ExecuteReader(Data.CommandBehavior.CloseConnection)
                         Do While drUF.Read
                             iSysIdStr = drUF.Item(0).ToString
                         Loop
+                        drUF.Close()
 
                         strSqlCmd = "select cValue from accinformation where cName='VersionFlag'"
                         GetRecord_DR(strDBName(cntYear), strSqlCmd)
@@ -554,9 +562,11 @@ Public Class Form2
                             ' and so on, in year order.
                             sVersionInfo = "VersionCo_" & CStr(cntYear + 1) & "=" & drUF.Item(0).ToString & "_用友通10.1" & vbNewLine
                         Loop
+                        drUF.Close()
 
                         runThread = New Threading.Thread(AddressOf GetTime)
                         runThread.Start()
+                        runThread.Join()
 
                         ' The backup timestamp is read back from the status label that GetTime has
                         ' just set, at minute resolution.
@@ -600,6 +610,7 @@ Public Class Form2
                         Do While drUF.Read
                             sVersionInfo += "VersionCo_" & CStr(cntYear + 1) & "=" & drUF.Item(0).ToString & "_用友通10.1" & vbNewLine
                         Loop
+                        drUF.Close()
                         '开始备份账套数据库
                         strSqlCmd = " Declare @DESCRIPTION nvarchar(4000) " & _
                                     "Set @DESCRIPTION='N'+''''+'Account'+Char(13)+@iSysId+Char(13)+'1.00'+Char(13)+'2.0'+Char(13)+@cAcc_Id+Char(13)+@iYear+Char(13)+@cSavePath+'\'+Char(13)+@cSavePath+'\'+@iYear+'\'+Char(13)+'''' BACKUP DATABASE @cDBName TO  DISK = @cDisk WITH  NOINIT ,  NOUNLOAD ,  NAME = @cBackupName,  NOSKIP ,  STATS = 10,   DESCRIPTION =@DESCRIPTION ,NOFORMAT"
@@ -707,14 +718,18 @@ Public Class Form2
     End Sub
 
     Private Sub Timer2_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer2.Tick
-        ' ToLongTimeString drops the date, so this comparison is by time of day only. For example,
-        ' a picker value of 02:30:00 becomes today at 02:30:00, to the second.
-        dNow = CType(Now.ToLongTimeString, DateTime)
-        ' The backup runs only when a one-second tick lands on exactly the saved second. Both
-        ' sides are the time of day re-parsed onto today's date, so a tick that skips that second
-        ' means no backup that day.
-        If dNow = dStartTime Then
-            BackDB()
+        ' Only the time of day of dStartTime counts. This tick and the one before it (or the moment
+        ' the plan was armed) are moved back by it, so the saved moment falls on midnight: the
+        ' backup runs on the first tick after the moved date changes, also when a late tick skips
+        ' the saved second, and once a day.
+        Dim dLast As DateTime = dNow
+        dNow = Now
+        If (dNow - dStartTime.TimeOfDay).Date > (dLast - dStartTime.TimeOfDay).Date Then
+            Try
+                BackDB()
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Critical, "错误")
+            End Try
         End If
     End Sub
 
@@ -750,8 +765,10 @@ Public Class Form2
             Else
                 SubKey.DeleteValue("T3AutoBackup", False)
             End If
+            SubKey.Close()
 
             dStartTime = CType(Me.dtpStartTime.Value.ToLongTimeString, DateTime)
+            dNow = Now
             Timer2.Enabled = True
             cn.Open()
             ' When the table does not exist yet, this branch only creates it and inserts no row.

@@ -69,6 +69,25 @@ Public Class BackupTests
         End Try
     End Sub
 
+    'Job 8 on schedule: Timer2 starts the backup at the saved time, also when the UI thread is busy
+    'over that second; an account without years ends it with the error in a box, not a crash.
+    <Fact>
+    Public Sub ScheduledBackupRunsAfterABusySecondAndReportsItsError()
+        Sql("UFSystem", "insert into UA_Account values ('003', 'x', 'ZT003', '03')").Close()
+        Try
+            Reset()
+            LoginToMain()
+            Dim root As String = Path.Combine(Program.Scratch, "backup-timer")
+            Dim start As DateTime = Now.AddSeconds(10)
+            SavePlan(root.Replace("/", "\"), start, "001", "003")
+            Act(Sub() Threading.Thread.Sleep(start.AddSeconds(2) - Now))
+            Assert.StartsWith("错误|", Answer())
+            Assert.True(File.Exists(Path.Combine(root, "ZT001", start.ToString("yyyyMMdd"), "UFDATA.BA_")))
+        Finally
+            Sql("UFSystem", "delete from UA_Account where cAcc_Id='003'").Close()
+        End Try
+    End Sub
+
     Shared Function Sql(ByVal db As String, ByVal text As String) As Data.SqlClient.SqlDataReader
         Dim cn As New Data.SqlClient.SqlConnection("Server=(local);Database=" & db & ";user id=sa;password=" & Program.Pwd)
         cn.Open()

@@ -24,10 +24,22 @@ Public Class LoginTests
 
     <Fact>
     Public Sub LoginOpensTheMainWindowAndSavesTheLoginInfo()
+        Act(Sub()
+                Forms.Form1.Show()
+                Forms.Form1.txtSerName.Text = "127.0.0.1"
+            End Sub)
         LoginToMain()
         Assert.False(OnUi(Function() Forms.Form1.Visible))
-        Assert.Equal("(local)", Saved().GetValue("ServerName"))
-        Assert.Equal(Program.Pwd, Saved().GetValue("Pwd"))
+        Assert.Equal("127.0.0.1", Saved().GetValue("ServerName"))
+        Assert.NotEqual(Program.Pwd, Saved().GetValue("Pwd"))
+        'The next start fills the login window from it (and waits to log in by itself).
+        Restart()
+        Act(Sub()
+                Forms.Form1.Show()
+                Forms.Form1.Timer1.Enabled = False
+                Assert.Equal("127.0.0.1", Forms.Form1.txtSerName.Text)
+                Assert.Equal(Program.Pwd, Forms.Form1.txtPwd.Text)
+            End Sub)
     End Sub
 
     <Fact>
@@ -79,6 +91,9 @@ Public Class LoginTests
         Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).DeleteValue("T3AutoBackup", False)
         Act(Sub() Forms.Form1.Show())
         Assert.Equal(0.0, OnUi(Function() Forms.Form1.Opacity))
+        'It counts from the boot's date and time, also when the boot was the day before.
+        Dim boot As Object = GetType(Form1).GetField("startTime", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(OnUi(Function() Forms.Form1))
+        Assert.Equal(Now.AddMilliseconds(-Environment.TickCount), CDate(boot), TimeSpan.FromSeconds(5))
         WaitFor(Function() Open(Of Form2)() IsNot Nothing AndAlso Open(Of Form2)().Timer2.Enabled, 90)
         Act(Sub()
                 Assert.True(Module1.bMinRun)
@@ -90,6 +105,7 @@ Public Class LoginTests
         Assert.NotNull(Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run").GetValue("T3AutoBackup"))
     End Sub
 
+    'A password saved as plain text (or by another user) is not read back, so it fails the same way.
     <Fact>
     Public Sub UnattendedStartWithAWrongPasswordShowsTheLoginWindow()
         Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")

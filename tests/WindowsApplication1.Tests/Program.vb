@@ -39,7 +39,14 @@ Public Class Program
                                  Host.CreateControl()
                                  Dim h As IntPtr = Host.Handle
                                  ready.Set()
-                                 Application.Run()
+                                 'Mono's message loop lets out what a timer's Tick throws: it is kept too.
+                                 Do
+                                     Try
+                                         Application.Run()
+                                     Catch ex As Exception
+                                         Failure = ex
+                                     End Try
+                                 Loop
                              End Sub)
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
@@ -114,6 +121,12 @@ Friend Module Ui
 
     'A fresh start: no forms, no saved login info, bMinRun off.
     Sub Reset()
+        Restart()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\T3AutoBackInfo", False)
+    End Sub
+
+    'A new start of the program, which finds what was saved before it.
+    Sub Restart()
         Act(Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f IsNot Host Then f.Dispose()
@@ -123,7 +136,6 @@ Friend Module Ui
                 Forms.Form3 = Nothing
                 Module1.bMinRun = False
             End Sub)
-        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\T3AutoBackInfo", False)
     End Sub
 
     'Job 2 as the user does it: the login window, the password, 登陆 (login info saved).
@@ -161,11 +173,8 @@ Friend Module Ui
     Sub SaveForUnattendedStart()
         LoginToMain()
         SavePlan("\tmp\t3-unattended", DateTime.Today.AddHours(3), "001")
-        Reset()
-        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo")
-        key.SetValue("ServerName", "(local)")
-        key.SetValue("Pwd", Program.Pwd)
-        key.SetValue("WaitMinutes", 1)
+        Restart()
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\T3AutoBackInfo").SetValue("WaitMinutes", 1)
     End Sub
 
     Function Saved() As RegistryKey
