@@ -6,7 +6,7 @@ Public Class Form1
     Dim SubKey As RegistryKey
     Dim nTime As DateTime
     Dim startTime As DateTime
-    Dim nWaitMiutes As Long
+    Dim nWaitMinutes As Long
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Length > 1 Then
@@ -34,7 +34,7 @@ Public Class Form1
             Me.Opacity = 0
             Me.ShowInTaskbar = False
             '获取等待时间
-            nWaitMiutes = SubKey.GetValue("WaitMinutes", 5)
+            nWaitMinutes = SubKey.GetValue("WaitMinutes", 5)
             Me.Timer1.Enabled = True
             '获取开机时间
             startTime = DateTime.Now.AddMilliseconds(-Environment.TickCount)
@@ -116,7 +116,7 @@ Public Class Form1
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         nTime = DateAndTime.Now
-        If DateAndTime.DateDiff(DateInterval.Minute, startTime, nTime) >= nWaitMiutes Then
+        If DateAndTime.DateDiff(DateInterval.Minute, startTime, nTime) >= nWaitMinutes Then
             Try
                 '自动登陆
                 Module1.LoginAsSQL(Me.txtSerName.Text, "UFSystem", Me.txtPwd.Text)
