@@ -10,7 +10,6 @@ Public Class Form2
 
     Dim bOldVer As Boolean
 
-    Dim tmpTime As String = Nothing
     Dim dBackTime As String = Nothing
     Dim dStartTime As DateTime
     Dim dNow As DateTime
@@ -637,7 +636,7 @@ Public Class Form2
                 ' the file.
                 sVolSize = dlFilePath.Length
 
-                Dim p As New Process
+                Dim p As Process
                 Dim psi As New ProcessStartInfo
                 psi.FileName = "cmd.exe"
                 psi.WindowStyle = ProcessWindowStyle.Hidden
