@@ -503,7 +503,7 @@ Public Class Form2
                                     "if exists(select * from sysobjects where name='UA_User_Ex' and xType='U') Drop Table UA_User_Ex"
                         ExeQuery(strDBName(cntYear), strSqlCmd)
                         ' When UA_ModuleFacade exists, the auth, sub and log rows are split into
-                        ' core and plugin copies. Otherwise the 850 branch copies them unsplit.
+                        ' core and plugin copies. Otherwise the Else branch copies them unsplit.
                         If bOldVer = False Then
                             ' The account id is taken back out of the database name. For example,
                             ' left("UFDATA_001_2015",10) = "UFDATA_001" and right 3 = "001". This
@@ -556,8 +556,8 @@ Public Class Form2
                         strSqlCmd = "select cValue from accinformation where cName='VersionFlag'"
                         GetRecord_DR(strDBName(cntYear), strSqlCmd)
                         Do While drUF.Read
-                            ' The first year assigns sVersionInfo and later years append to it at
-                            ' 919. This gives one numbered line per year, VersionCo_1, VersionCo_2
+                            ' The first year assigns sVersionInfo and later years append to it in the Else
+                            ' branch below. This gives one numbered line per year, VersionCo_1, VersionCo_2
                             ' and so on, in year order.
                             sVersionInfo = "VersionCo_" & CStr(cntYear + 1) & "=" & drUF.Item(0).ToString & "_用友通10.1" & vbNewLine
                         Loop
@@ -575,7 +575,7 @@ Public Class Form2
                         '不能备份到一个数据库里面，必须备份到单个数据库里面，
                         sSavePath_Vol = sSavePath & "\UFDATA.BAK"
                         ' The first year is written WITH INIT, which overwrites any backup set
-                        ' already in UFDATA.BAK. Later years use NOINIT at 922 to append, so one
+                        ' already in UFDATA.BAK. Later years use NOINIT below to append, so one
                         ' file holds every year's database. This step must run before the appends.
                         strSqlCmd = " declare @DESCRIPTION nvarchar(4000) " & _
                                     "set @DESCRIPTION='N'+''''+'Account'+Char(13)+@iSysId+Char(13)+'1.00'+Char(13)+'2.0'+Char(13)+@cAcc_Id+Char(13)+@iYear+Char(13)+@cSavePath+'\'+Char(13)+@cSavePath+'\'+@iYear+'\'+Char(13)+'''' BACKUP DATABASE @cDBName TO  DISK = @cDisk WITH  INIT ,  NOUNLOAD ,  NAME = @cBackupName,  NOSKIP ,  STATS = 10,   DESCRIPTION =@DESCRIPTION ,NOFORMAT"

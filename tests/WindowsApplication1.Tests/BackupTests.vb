@@ -10,7 +10,7 @@ Public Class BackupTests
         LoginToMain()
     End Sub
 
-    'Job 8: every year of a ticked account goes into one backup file, packed and listed.
+    'Every year of a ticked account goes into one backup file, packed and listed.
     <Fact>
     Public Sub BackupPacksEveryYearOfTheAccountAndDropsOldFiles()
         Dim root As String = Path.Combine(Program.Scratch, "backup")
@@ -69,7 +69,7 @@ Public Class BackupTests
         End Try
     End Sub
 
-    'Job 8 on schedule: Timer2 starts the backup at the saved time, also when the UI thread is busy
+    'Timer2 starts the backup at the saved time, also when the UI thread is busy
     'over that second; an account without years ends it with the error in a box, not a crash.
     <Fact>
     Public Sub ScheduledBackupRunsAfterABusySecondAndReportsItsError()

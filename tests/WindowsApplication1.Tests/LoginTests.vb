@@ -51,7 +51,7 @@ Public Class LoginTests
         Assert.Null(OnUi(Function() Open(Of Form2)()))
     End Sub
 
-    'Job 3: the mode combo is disabled, so Windows authentication is chosen in code. Under Mono the
+    'The mode combo is disabled, so Windows authentication is chosen in code. Under Mono the
     'integrated login needs Kerberos, so it ends in the client's error.
     <Fact>
     Public Sub WindowsAuthenticationLogsInWithIntegratedSecurity()
@@ -84,7 +84,7 @@ Public Class LoginTests
         Assert.Null(Saved())
     End Sub
 
-    'Job 12: with saved login info Form1 starts hidden and logs in by itself WaitMinutes after boot.
+    'With saved login info Form1 starts hidden and logs in by itself WaitMinutes after boot.
     <Fact>
     Public Sub UnattendedStartLogsInAndArmsTheSchedule()
         SaveForUnattendedStart()

@@ -47,7 +47,7 @@ Public Class MainWindowTests
         Assert.True(OnUi(Function() Forms.Form2.btnBackUp.Enabled))
     End Sub
 
-    'Job 6: with no plan saved no row is ticked; Ctrl+A ticks every row and a second Ctrl+A clears them.
+    'With no plan saved no row is ticked; Ctrl+A ticks every row and a second Ctrl+A clears them.
     <Fact>
     Public Sub CtrlAFlipsEveryTick()
         BackupTests.Sql("UFSystem", "if exists(select * from sysobjects where name='UA_BankupInfo') drop table UA_BankupInfo").Close()
@@ -118,7 +118,7 @@ Public Class MainWindowTests
             End Sub)
     End Sub
 
-    'Job 10: closing the main window is cancelled and Form3 asks what closing means.
+    'Closing the main window is cancelled and Form3 asks what closing means.
     Shared Sub CloseTheMainWindow(ByVal answer As Action(Of Form3))
         Dim ended As Func(Of Boolean) = Post(Sub() Forms.Form2.Close())
         WaitFor(Function() Open(Of Form3)() IsNot Nothing AndAlso Open(Of Form3)().Visible)

@@ -138,7 +138,7 @@ Friend Module Ui
             End Sub)
     End Sub
 
-    'Job 2 as the user does it: the login window, the password, 登陆 (login info saved).
+    'Logs in as the user does: the login window, the password, 登陆 (login info saved).
     Function Login(ByVal pwd As String) As Func(Of Boolean)
         Act(Sub()
                 Forms.Form1.Show()
@@ -152,7 +152,7 @@ Friend Module Ui
         WaitFor(Function() Open(Of Form2)() IsNot Nothing AndAlso Open(Of Form2)().Visible)
     End Sub
 
-    'Job 7: ticks the given accounts, sets the plan and presses 确定, answering both boxes.
+    'Ticks the given accounts, sets the plan and presses 确定, answering both boxes.
     Sub SavePlan(ByVal path As String, ByVal start As DateTime, ByVal ParamArray accounts() As String)
         Act(Sub()
                 Dim f As Form2 = Forms.Form2

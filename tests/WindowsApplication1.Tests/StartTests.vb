@@ -43,7 +43,7 @@ Public Class StartTests
         Return False
     End Function
 
-    'Job 1: without the suite's install key the program says so and ends.
+    'Without the suite's install key the program says so and ends.
     <Fact>
     Public Sub WithoutTheSuiteInstalledTheProgramEnds()
         Dim registry As String = Path.Combine(Program.Scratch, "empty-registry")
@@ -53,7 +53,7 @@ Public Class StartTests
         End Using
     End Sub
 
-    'Job 11: 退出 on the login window ends the program.
+    '退出 on the login window ends the program.
     <Fact>
     Public Sub ExitOnTheLoginWindowEndsTheProgram()
         Using p As Process = Start(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"))
@@ -61,7 +61,7 @@ Public Class StartTests
         End Using
     End Sub
 
-    'Jobs 9 and 11 on a display with a system tray: after the unattended start the icon is docked,
+    'On a display with a system tray: after the unattended start the icon is docked,
     'and the tray menu's 退出 (right-click the icon, then the menu's second item) ends the program
     'at once, without the icon's finalizer hanging or failing at exit.
     <Fact>
