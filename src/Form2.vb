@@ -556,8 +556,8 @@ Public Class Form2
                         strSqlCmd = "select cValue from accinformation where cName='VersionFlag'"
                         GetRecord_DR(strDBName(cntYear), strSqlCmd)
                         Do While drUF.Read
-                            ' The first year assigns sVersionInfo and later years append to it in the Else
-                            ' branch below. This gives one numbered line per year, VersionCo_1, VersionCo_2
+                            ' The first year assigns sVersionInfo and later years append to it below.
+                            ' This gives one numbered line per year, VersionCo_1, VersionCo_2
                             ' and so on, in year order.
                             sVersionInfo = "VersionCo_" & CStr(cntYear + 1) & "=" & drUF.Item(0).ToString & "_用友通10.1" & vbNewLine
                         Loop

@@ -61,9 +61,9 @@ Public Class StartTests
         End Using
     End Sub
 
-    'On a display with a system tray: after the unattended start the icon is docked,
-    'and the tray menu's 退出 (right-click the icon, then the menu's second item) ends the program
-    'at once, without the icon's finalizer hanging or failing at exit.
+    'On a display with a system tray: after the unattended start the icon is docked, and the tray
+    'menu's 退出 (right-click the icon, then the menu's second item) ends the program at once,
+    'without the icon's finalizer hanging or failing at exit.
     <Fact>
     Public Sub TrayExitAfterTheUnattendedStartEndsTheProgram()
         SaveForUnattendedStart()
